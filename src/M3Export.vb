@@ -36,7 +36,7 @@ Public Class M3Export
     Private Sub Class_Initialize_Renamed()
         mProperties = VB6Helper.VB6Helper.CreateParams()
         ' The export dialog offers XML files through this mask.
-        SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(UIStrings.safStrings.str_FileMaskXML, "", "")
+        SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(UIStrings.safStrings.strFileMaskM, "", "")
     End Sub
     Public Sub New()
         MyBase.New()
@@ -135,7 +135,7 @@ Public Class M3Export
         On Error Resume Next
         If System.IO.File.Exists(FileName) Then
             ' Answering No leaves the existing file unchanged.
-            MsgRes = mCallback.MsgBox(1, SStr(UIStrings.safStrings.msg_FileExists, FileName), SAFMsgBoxStyle.vbQuestion + SAFMsgBoxStyle.vbYesNo, "", "", 0)
+            MsgRes = mCallback.MsgBox(1, SStr(UIStrings.safStrings.msg_OverwriteFile, FileName), SAFMsgBoxStyle.vbQuestion + SAFMsgBoxStyle.vbYesNo, "", "", 0)
             If MsgRes = SAFMsgBoxResult.vbNo Then
                 GoTo lblExit
             End If

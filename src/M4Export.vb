@@ -21,7 +21,7 @@ Public Class M4Export
 
   Private Sub Class_Initialize_Renamed()
     mProperties = VB6Helper.VB6Helper.CreateParams()
-    SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(safStrings.str_FileSelection, "", "")
+    SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(safStrings.strFileMaskF, "", "")
   End Sub
 
   Public Sub New()
@@ -197,7 +197,7 @@ Public Class M4Export
     On Error Resume Next
 
     If IO.File.Exists(FileName) Then
-      dlgRes = mCallback.MsgBox(1, SStr(safStrings.msg_ExpReplace, FileName), CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+      dlgRes = mCallback.MsgBox(1, SStr(safStrings.msg_OverwriteFile, FileName), CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
       If dlgRes = CType(MsgBoxResult.No, SAFTypeLibNET.SAFMsgBoxResult) Then GoTo ExitSub
     End If
 

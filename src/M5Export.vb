@@ -41,7 +41,7 @@ Public Class M5Export
     ''' </summary>
     Private Sub Class_Initialize_Renamed()
         mProperties = VB6Helper.VB6Helper.CreateParams
-        SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.str_CntrlFiles, "", "")
+        SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
     End Sub
     Public Sub New()
         MyBase.New()
@@ -343,7 +343,7 @@ Public Class M5Export
                             If System.IO.File.Exists(files) Then
                                 ' Only the file name after the last backslash is shown. Answering
                                 ' No skips this bank only.
-                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_OverwriteChars, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
+                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
                                 If Answer = SAFMsgBoxResult.safNo Then GoTo NextLoop
                             End If
 
@@ -456,7 +456,7 @@ NextRow:
                         With SEBRS
                             files = FileBase & "_SEB.xml"
                             If System.IO.File.Exists(files) Then
-                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_OverwriteChars, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
+                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
                                 If Answer = SAFMsgBoxResult.safNo Then GoTo NextLoop
                             End If
 
@@ -548,7 +548,7 @@ NextRow2:
                         With LuminorRS
                             files = FileBase & "_Luminor.xml"
                             If System.IO.File.Exists(files) Then
-                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_OverwriteChars, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
+                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
                                 If Answer = SAFMsgBoxResult.safNo Then GoTo NextLoop
                             End If
 
@@ -638,7 +638,7 @@ NextRow4:
                         With LHVRS
                             files = FileBase & "_LHV.xml"
                             If System.IO.File.Exists(files) Then
-                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_OverwriteChars, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
+                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
                                 If Answer = SAFMsgBoxResult.safNo Then GoTo NextLoop
                             End If
 
@@ -726,7 +726,7 @@ NextRow5:
                         With MuuRS
                             files = FileBase & "_muu.xml"
                             If System.IO.File.Exists(files) Then
-                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_OverwriteChars, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
+                                Answer = mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_OverwriteFile, """" & Right(files, Len(files) - InStrRev(files, "\")) & """"), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safQuestion + SAFMsgBoxStyle.safYesNo, "", "", 0)
                                 If Answer = SAFMsgBoxResult.safNo Then GoTo NextLoop
                             End If
 
@@ -1250,7 +1250,7 @@ generr:
     Private Function ISAFImportExportNET_SetOptions(ByVal SAFObject As ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
         ISAFImportExportNET_SetOptions = True
     End Function
-    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object
+    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
         Return Nothing
     End Function
 
