@@ -266,7 +266,7 @@ Public Class M5Export
 
         'Muu
 
-        HR = "(substring(P.BANKACCNO,5,2)<>'22' and substring(P.BANKACCNO,5,2)<>'10' and " &
+        HR = "((substring(P.BANKACCNO,5,2)<>'22' and substring(P.BANKACCNO,5,2)<>'10' and " &
               "substring(P.BANKACCNO,5,2)<>'77' and substring(P.BANKACCNO,5,2)<>'96' and " &
               "substring(P.BANKACCNO,5,2)<>'17' and p.bankaccno<>'') " &
               "OR (substring(P.BANKACCNO2,5,2)<>'22' and substring(P.BANKACCNO2,5,2)<>'10' and " &
@@ -274,7 +274,7 @@ Public Class M5Export
               "substring(P.BANKACCNO2,5,2)<>'17' and p.bankaccno2<>'') " &
               "OR (substring(P.BANKACCNO3,5,2)<>'22' and substring(P.BANKACCNO3,5,2)<>'10' and " &
               "substring(P.BANKACCNO3,5,2)<>'77' and substring(P.BANKACCNO3,5,2)<>'96' and " &
-              "substring(P.BANKACCNO3,5,2)<>'17' and p.bankaccno3<>'')"
+              "substring(P.BANKACCNO3,5,2)<>'17' and p.bankaccno3<>''))"
 
         SQLStr = "SELECT P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3," &
                                  "P.CODE, P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2,P.IDWRPAYHOLDBACK3, " &
