@@ -75,8 +75,17 @@ Module Program
             Return True
         End Function
 
+        ''' <summary>Shows each parameter and reads a new value; an empty line keeps it, and the
+        ''' end of the input is Cancel.</summary>
         Public Function InputBox(ID As Integer, Params As ISAFParams, Style As SAFMsgBoxStyle, Title As String) As Boolean Implements ISAFCallback.InputBox
-            Return False
+            Console.WriteLine(Title)
+            For Each name As String In Params.Names
+                Console.Write("{0} [{1}]: ", name, Params.Value(name))
+                Dim line As String = Console.ReadLine()
+                If line Is Nothing Then Return False
+                If line <> "" Then Params.Value(name) = line
+            Next
+            Return True
         End Function
 
     End Class

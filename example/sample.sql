@@ -33,3 +33,18 @@ INSERT INTO GDOCUMENT (ID, ISOUTGO, DOCSTATE, ISCERTIFIED, SOURCEDOCNO, DOCDATE,
     (15, 1, 'H', 0, 'VM-205', '2026-03-11', 10, 1, 'Invoice 8/2026', '', 'Müller GmbH', 4, '', 5, 1, '', '', '', '0', 'DE'),
     (16, 1, 'H', 0, 'VM-206', '2026-03-11', 10, 1, 'Invoice 9/2026', '', 'Müller GmbH', 4, '', 5, 1, '', '', '', '221', NULL);
 INSERT INTO BBOOKING VALUES (11, 11, 1500), (12, 12, 240.75);
+-- Payroll reports for M5Export: report 1 pays persons at each bank group (Swedbank 22, SEB 10,
+-- Luminor 96 and 17, LHV 77, other 42); person 6 has no name, person 7's holdback 5 goes to
+-- account 2. Report 2 pays person 9, whose accounts are at other banks.
+INSERT INTO WPREPORT VALUES (1, 'Palk 03/2026'), (2, 'Palk 04/2026');
+INSERT INTO EREMPLOYEE VALUES (1, 'Mari', 'Tamm'), (2, 'Jaan', 'Kask'), (3, 'Liis', 'Mets'), (4, 'Peeter', 'Saar'),
+    (5, 'Anna', 'Lepp'), (6, '', ''), (7, 'Toomas', 'Org'), (8, 'Kati', 'Karu'), (9, 'Ott', 'Tali');
+INSERT INTO WRPERSON (ID, CODE, IDEREMPLOYEE, BANKACCNO, BANKACCNO2, IDWRPAYHOLDBACK2, ACCOUNTOWNER2) VALUES
+    (1, '48001010001', 1, 'EE382200221020145685', '', 0, ''), (2, '38002020002', 2, 'EE471000001020145685', '', 0, ''),
+    (3, '48003030003', 3, 'EE339600001234567890', '', 0, ''), (4, '38004040004', 4, 'EE937700771001234567', '', 0, ''),
+    (5, '48005050005', 5, 'EE124200001234567890', '', 0, ''), (6, '38006060006', 6, 'EE382200221020145686', '', 0, ''),
+    (7, '38007070007', 7, 'EE382200221020145687', 'EE471000001020145699', 5, 'Ema Org'),
+    (8, '48008080008', 8, 'EE381700000001234567', '', 0, ''), (9, '38009090009', 9, 'EE124200009999999999', 'EE124200008888888888', 0, '');
+INSERT INTO WPREPORTROW (IDWPREPORT, IDWRPERSON, IDWRPAYHOLDBACK, AMOUNTBASE) VALUES
+    (1, 1, 0, 1000), (1, 1, 0, 250.55), (1, 2, 0, 1200), (1, 3, 0, 900.1), (1, 4, 0, 1500), (1, 5, 0, 800),
+    (1, 6, 0, 700), (1, 7, 0, 1100), (1, 7, 5, 150), (1, 8, 0, 950), (2, 9, 0, 1300);
