@@ -17,6 +17,7 @@ Public Class TestHost
     Public ReadOnly Messages As New List(Of String)
     Public ReadOnly Answers As New Queue(Of SAFMsgBoxResult)
     Public ReadOnly Inputs As New Queue(Of Dictionary(Of String, String))
+    Public ReadOnly Offered As New List(Of String)
     Public NotifyAnswer As Boolean = True
     Public DialogText As String = ""
 
@@ -65,6 +66,7 @@ Public Class TestHost
     End Function
 
     Public Function InputBox(ID As Integer, Params As ISAFParams, Style As SAFMsgBoxStyle, Title As String) As Boolean Implements ISAFCallback.InputBox
+        Offered.Add(Title & ": " & String.Join("; ", Params.Names.Select(Function(n) n & "=" & CStr(Params.Value(n)))))
         If Inputs.Count = 0 Then Return False
         For Each entry In Inputs.Dequeue()
             Params.Value(entry.Key) = entry.Value
