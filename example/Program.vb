@@ -1,5 +1,5 @@
-' The host's part, and no more: loads the plug-in, creates an exporter and runs one export on
-' the stand-in database.
+' Stand-in for the host program, doing its part and no more: loads the plug-in, creates an
+' exporter and runs one export on the stand-in database.
 '   SAFHostExample <database> <exporter> <output file> [selection ...] [--language=safLitEnglish]
 ' The selection is several IDs, one ID, a filter, or nothing for all.
 Imports Mellaria.SAF.SAFM3M4M5XMLExpNET

@@ -1,6 +1,5 @@
 ' Stand-in for the host program's data connection: ISAFConnect and ISAFObject over an SQLite
 ' database (schema.sql beside this file) in place of the host's SQL server.
-Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace SAFTypeLibNET

@@ -1,5 +1,4 @@
 ' Stand-in for the host program's library Mellaria.SAF.VB6Helper: helpers kept from VB6.
-Imports System.Globalization
 Imports Mellaria.SAF.SAFParamsTypeLib
 
 Namespace VB6Helper
