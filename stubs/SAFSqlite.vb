@@ -9,18 +9,13 @@ Namespace SAFTypeLibNET
         Implements ISAFConnect, ISAFApplication
 
         Private ReadOnly mDatabaseFile As String
-        Private ReadOnly mUserID As Integer
 
         Public Sub New(DatabaseFile As String, UserID As Integer)
             mDatabaseFile = DatabaseFile
-            mUserID = UserID
+            Me.UserID = UserID
         End Sub
 
         Public ReadOnly Property UserID As Integer Implements ISAFConnect.UserID
-            Get
-                Return mUserID
-            End Get
-        End Property
 
         Public ReadOnly Property Parent As ISAFApplication Implements ISAFConnect.Parent
             Get
@@ -75,17 +70,14 @@ Namespace SAFTypeLibNET
     Public Class SAFSqliteObject
         Implements ISAFObject
 
-        Private ReadOnly mConnect As ISAFConnect
-        Private ReadOnly mSAFType As String
-        Private ReadOnly mFilter As String
         Private ReadOnly mColumns As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly mRows As New List(Of Object())
         Private mPosition As Integer
 
         Public Sub New(Connect As ISAFConnect, SAFType As String, Filter As String, Reader As IDataReader)
-            mConnect = Connect
-            mSAFType = SAFType
-            mFilter = Filter
+            SAFConnect = Connect
+            Me.SAFType = SAFType
+            Me.Filter = Filter
             For i As Integer = 0 To Reader.FieldCount - 1
                 mColumns(Reader.GetName(i)) = i
             Next
@@ -97,22 +89,10 @@ Namespace SAFTypeLibNET
         End Sub
 
         Public ReadOnly Property SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
-            Get
-                Return mConnect
-            End Get
-        End Property
 
         Public ReadOnly Property SAFType As String Implements ISAFObject.SAFType
-            Get
-                Return mSAFType
-            End Get
-        End Property
 
         Public ReadOnly Property Filter As String Implements ISAFObject.Filter
-            Get
-                Return mFilter
-            End Get
-        End Property
 
         Public ReadOnly Property Count As Integer Implements ISAFObject.Count
             Get
