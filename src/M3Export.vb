@@ -130,8 +130,8 @@ Public Class M3Export
         End If
 
         ' From here on, runtime errors no longer reach lblErr1: a failing statement is skipped and
-        ' the export continues. Only errors raised before this line are reported through
-        ' strErrMsg.
+        ' the export continues. Only errors raised before this line, or in creating and writing
+        ' the export file, are reported through strErrMsg.
         On Error Resume Next
         If System.IO.File.Exists(FileName) Then
             ' Answering No leaves the existing file unchanged.
@@ -387,7 +387,9 @@ Public Class M3Export
 
             ' The file is created, overwriting any existing one, only when the first document
             ' passes every check. The header goes out once with it, so no file is written if all
-            ' documents fail.
+            ' documents fail. A file that cannot be created or written ends the export at lblErr1,
+            ' before the document is reset.
+            On Error GoTo lblErr1
             If bFirstWrite = False Then
                 MyFile = New System.IO.StreamWriter(FileName, False, System.Text.Encoding.UTF8)
                 bIsFileOpen = True
@@ -398,6 +400,7 @@ Public Class M3Export
 
             ' write into file
             MyFile.WriteLine(ExtraStr)
+            On Error Resume Next
 
             ' The reset runs right after each document is written, so it is already committed if
             ' the export is cancelled or fails later. The three statements are separate calls, so
@@ -466,6 +469,9 @@ lblExit:
         strErrMsg = ""
 lblErr1:
         '-----------------------------------------------------------------------
+        ' GoTo -1 ends the handling of an error that jumped here, so that Resume Next also
+        ' skips a failure below, such as an error log that cannot be written.
+        On Error GoTo -1
         On Error Resume Next
 
         If bIsFileOpen Then
@@ -478,7 +484,8 @@ lblErr1:
         oDocRs = Nothing
 
         ' This is reached with a message only by errors raised before error trapping was switched
-        ' off. Refresh is cleared so the host does not reload the list.
+        ' off, or by an export file that cannot be created or written. Refresh is cleared so the
+        ' host does not reload the list.
         If strErrMsg <> "" Then
             SAFServFunctions.ParamsValue(mProperties, "Refresh") = ""
             MyFile = New System.IO.StreamWriter(FileName & ".err", True)

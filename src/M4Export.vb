@@ -193,7 +193,7 @@ Public Class M4Export
 
 
     ' From here on, a failing statement is skipped and the next one runs. Errors in the export
-    ' loop therefore never reach GlobalError.
+    ' loop therefore reach GlobalError only from creating or writing the file.
     On Error Resume Next
 
     If IO.File.Exists(FileName) Then
@@ -468,7 +468,9 @@ Public Class M4Export
 
 
         ' The file is created, and any existing file replaced, only when the first document passes
-        ' all checks. If none pass, no XML is written.
+        ' all checks. If none pass, no XML is written. A file that cannot be created or written
+        ' ends the export at GlobalError, before the document's state is changed.
+        On Error GoTo GlobalError
         If Not fOpen Then
           tOut = New IO.StreamWriter(FileName, False, System.Text.Encoding.UTF8)
           IsOK = True
@@ -479,6 +481,7 @@ Public Class M4Export
 
         'write tag string
         tOut.WriteLine(TextLine)
+        On Error Resume Next
 
         'update documents state if not keep state
         If Not KeepState Then
@@ -557,10 +560,13 @@ ExitSub:
     End If
 
     ' Clearing the text marks a handled finish. The exception report below then runs only when
-    ' GlobalError is reached by an error raised before the loop.
+    ' GlobalError is reached by an error raised before the loop or in writing the file.
     SAFExceptionText = ""
 
 GlobalError:
+    ' GoTo -1 ends the handling of an error that jumped here, so that Resume Next also
+    ' skips a failure below, such as an error log that cannot be written.
+    On Error GoTo -1
     On Error Resume Next
     ' IsOK is reset after the first close, so this close happens only on the direct error path.
     If IsOK Then

@@ -321,9 +321,9 @@ Public Class M5Export
 
         For CRRa = 1 To 5
             ' From here on On Error Resume Next replaces the generr handler for the rest of the
-            ' procedure. A failing statement (a CInt on a bad field, a failed file open) is
-            ' skipped and the next one runs. generr is entered by jump only for errors raised
-            ' before this point.
+            ' procedure. A failing statement (a CInt on a bad field) is skipped and the next one
+            ' runs. generr is entered by jump only for errors raised before this point, or in
+            ' opening and writing a bank's file.
             On Error Resume Next
             MsgText = ""
 
@@ -1116,6 +1116,8 @@ NextRow3:
                     ' are all rejected leaves no file, and an existing file of that name stays
                     ' untouched even after the overwrite question. The header kept in RV is
                     ' written in front of that first row, and RV is then emptied.
+                    ' A file that cannot be opened or written ends the export at generr.
+                    On Error GoTo generr
                     If Not fileadded Then
                         ' Opening with append False replaces any existing file. Encoding.UTF8
                         ' writes a byte order mark before the XML declaration.
@@ -1128,6 +1130,7 @@ NextRow3:
                         RV = ""
                     End If
                     SExpFile.WriteLine(MsgText)
+                    On Error Resume Next
 NextRow1:
                     I = I + 1
                     .NextRec()
@@ -1209,6 +1212,9 @@ Finished:
         End If
         MsgHead = ""
 generr:
+        ' GoTo -1 ends the handling of an error that jumped here, so that Resume Next also
+        ' skips a failure below, such as an error log that cannot be written.
+        On Error GoTo -1
         On Error Resume Next
         ' After Finished, IsExpFileOpen is already False, so this close runs only on the error
         ' path.

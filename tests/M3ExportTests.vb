@@ -139,7 +139,7 @@ Public Class M3ExportTests
     End Sub
 
     <Fact>
-    Public Sub StopsWithoutWritingOnOverwriteNoOrAMissingRegisterCode()
+    Public Sub StopsWithoutSendingOnOverwriteNoAFileThatCannotBeCreatedOrAMissingRegisterCode()
         Using host As New TestHost(Company & "(1, 1, 'H', 0, 'MK-1', '2026-03-05', 5, 1, 'x', '', 'Partner & Co', 2, 2, 1, '', '');")
             Dim file As String = host.OutFile("orders.xml")
             IO.File.WriteAllText(file, "earlier export")
@@ -149,6 +149,14 @@ Public Class M3ExportTests
 
             Assert.Equal("File " & file & " already exists. Overwrite?", host.Messages.Single())
             Assert.Equal("earlier export", IO.File.ReadAllText(file))
+            Assert.Equal("H", host.Value("SELECT DOCSTATE AS V FROM GDOCUMENT"))
+
+            host.Messages.Clear()
+            Dim folder As String = host.OutFile("folder.xml")
+            IO.Directory.CreateDirectory(folder)
+            host.Export("M3Export", Nothing, folder)
+
+            Assert.StartsWith("Error on inserting record!", host.Messages.Single())
             Assert.Equal("H", host.Value("SELECT DOCSTATE AS V FROM GDOCUMENT"))
 
             host.Connect.ExecuteSQL("UPDATE GRCOMPANY SET REGNO = NULL WHERE ID = 1", SQLExecuteEnum.saOther)

@@ -76,6 +76,23 @@ Public Class M4ExportTests
     End Sub
 
     <Fact>
+    Public Sub AFileThatCannotBeCreatedStopsBeforeTheDocumentIsSent()
+        Using host As New TestHost(Foreign & "
+                (11, 1, 'H', 0, 'VM-201', '2026-03-10', 1500, 1, 'Invoice 5', '', 'Müller GmbH', 4, '', 5, 1, '', '', '221', 'DE');
+            INSERT INTO BBOOKING VALUES (11, 11, 1500);")
+            Dim folder As String = host.OutFile("foreign.xml")
+            IO.Directory.CreateDirectory(folder)
+
+            host.Export("M4Export", Nothing, folder)
+
+            Assert.StartsWith("Error on inserting record!", host.Messages.Single())
+            Assert.Contains("Error on inserting record!", IO.File.ReadAllText(folder & ".err"))
+            Assert.Equal("H", host.Value("SELECT DOCSTATE AS V FROM GDOCUMENT WHERE ID = 11"))
+            Assert.Equal(1L, host.Value("SELECT COUNT(*) AS V FROM BBOOKING"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelInProgressStopsWithoutTheClosingTag()
         Using host As New TestHost(Foreign & "
                 (11, 1, 'H', 0, 'VM-201', '2026-03-10', 1500, 1, 'Invoice 5', '', 'Müller GmbH', 4, '', 5, 1, '', '', '221', 'DE'),

@@ -106,6 +106,21 @@ Public Class M5ExportTests
     End Sub
 
     <Fact>
+    Public Sub ABankFileThatCannotBeOpenedEndsTheExportWithAnError()
+        Using host As New TestHost(Payroll & "(1, '48001010001', 1, 'EE382200221020145685', '', '', 0, 0, '');
+            INSERT INTO WPREPORTROW (IDWPREPORT, IDWRPERSON, IDWRPAYHOLDBACK, AMOUNTBASE) VALUES (1, 1, 0, 10);")
+            host.Inputs.Enqueue(Entry("SourceDocNo", "PK-6", "VDate", "05.03.26"))
+            Dim base As String = host.OutFile("pay")
+            IO.Directory.CreateDirectory(base & "_Swedbank.xml")
+
+            host.Export("M5Export", 1, base)
+
+            Assert.StartsWith("Error on inserting record!", host.Messages.Single())
+            Assert.Contains("Error on inserting record!", IO.File.ReadAllText(base & ".err"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RemembersTextsPerBankAndAsksBeforeOverwritingABankFile()
         Const Data As String = Payroll & "
                 (1, '48001010001', 1, 'EE382200221020145685', '', '', 0, 0, ''), (2, '38002020002', 2, 'EE471000001020145685', '', '', 0, 0, '');
