@@ -358,9 +358,9 @@ Public Class M5Export
                                 BankAccNo = ""
                                 RRcode = ""
                                 RRcode = Check(.Field("Code"))
-                                ' Unlike the other four passes, HoldBackID is not set to 0 first.
-                                ' If CInt fails under Resume Next, it keeps the previous row's
-                                ' value.
+                                ' Setting 0 first means a failing CInt under Resume Next leaves 0,
+                                ' which selects the main account in the test below.
+                                HoldBackID = 0
                                 HoldBackID = CInt(.Field("liik"))
                                 ' Read this condition with VB precedence: AndAlso binds tighter
                                 ' than OrElse, so it means liik = 0, OR liik = IDWRPAYHOLDBACK, OR
@@ -434,11 +434,9 @@ Public Class M5Export
                                     GoTo NextRow
                                 End If
 
-                                ' The raw Amount is added, not the rounded ReportD. Rounding
-                                ' happens once on the total at 839. For example, 10.004 + 20.004
-                                ' gives 30.008, which is written as 3001, while the two rows are
-                                ' written as 1000 + 2000 = 3000.
-                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SwedbankRS.Field("Amount")))
+                                ' The Amount is added rounded to cents, as each row is written,
+                                ' so 10.004 + 20.004 gives a total of 3000 for rows of 1000 + 2000.
+                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SAFServFunctions.Round(SwedbankRS.Field("Amount"), 2)))
 NextRow:
                                 SwedbankRS.NextRec()
                             End While
@@ -533,7 +531,7 @@ NextRow:
                                     GoTo NextRow2
                                 End If
 
-                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SEBRS.Field("Amount")))
+                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SAFServFunctions.Round(SEBRS.Field("Amount"), 2)))
 NextRow2:
                                 SEBRS.NextRec()
                             End While
@@ -623,7 +621,7 @@ NextRow2:
                                     GoTo NextRow4
                                 End If
 
-                                PackageSum = CStr(CDbl(PackageSum) + CDbl(LuminorRS.Field("Amount")))
+                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SAFServFunctions.Round(LuminorRS.Field("Amount"), 2)))
 NextRow4:
                                 .NextRec()
                             End While
@@ -711,7 +709,7 @@ NextRow4:
                                     GoTo NextRow5
                                 End If
 
-                                PackageSum = CStr(CDbl(PackageSum) + CDbl(LHVRS.Field("Amount")))
+                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SAFServFunctions.Round(LHVRS.Field("Amount"), 2)))
 NextRow5:
                                 .NextRec()
                             End While
@@ -810,7 +808,7 @@ NextRow5:
                                     GoTo NextRow3
                                 End If
 
-                                PackageSum = CStr(CDbl(PackageSum) + CDbl(MuuRS.Field("Amount")))
+                                PackageSum = CStr(CDbl(PackageSum) + CDbl(SAFServFunctions.Round(MuuRS.Field("Amount"), 2)))
 NextRow3:
                                 MuuRS.NextRec()
                             End While

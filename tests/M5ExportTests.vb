@@ -106,6 +106,26 @@ Public Class M5ExportTests
     End Sub
 
     <Fact>
+    Public Sub TheTotalIsTheSumOfTheRowsAsWritten()
+        ' Amounts in fractions of a cent, and a row without a holdback kind after one paid to account 2.
+        Using host As New TestHost(Payroll & "
+                (21, '48001010001', 1, 'EE382200221020145685', '', '', 0, 0, ''), (22, '38002020002', 2, 'EE382200221020145686', '', '', 0, 0, ''),
+                (23, '48003030003', 3, 'EE382200221020145687', 'EE471000001020145685', '', 5, 0, ''),
+                (24, '38004040004', 4, '', 'EE382200221020145688', '', 5, 0, '');
+            INSERT INTO WPREPORTROW (IDWPREPORT, IDWRPERSON, IDWRPAYHOLDBACK, AMOUNTBASE) VALUES
+                (1, 21, 0, 10.004), (1, 22, 0, 20.004), (1, 23, NULL, 200), (1, 24, 5, 100);")
+            host.Inputs.Enqueue(Entry("SourceDocNo", "PK-5", "VDate", "05.03.26"))
+            Dim base As String = host.OutFile("pay")
+
+            host.Export("M5Export", 1, base)
+
+            Assert.Equal({"EE382200221020145688 Peeter Saar 10000", "EE382200221020145687 Liis Mets 20000",
+                          "EE382200221020145686 Jaan Kask 2000", "EE382200221020145685 Mari Tamm 1000"}, Rows(base & "_Swedbank.xml"))
+            Assert.Contains("<summa>33000</summa>", IO.File.ReadAllText(base & "_Swedbank.xml"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ABankFileThatCannotBeOpenedEndsTheExportWithAnError()
         Using host As New TestHost(Payroll & "(1, '48001010001', 1, 'EE382200221020145685', '', '', 0, 0, '');
             INSERT INTO WPREPORTROW (IDWPREPORT, IDWRPERSON, IDWRPAYHOLDBACK, AMOUNTBASE) VALUES (1, 1, 0, 10);")
