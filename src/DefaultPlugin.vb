@@ -78,7 +78,7 @@ Public Class DefaultPlugin
             .Description = New Dictionary(Of SAFLanguageEnum, String)
             .Description.Add(SAFLanguageEnum.safLitVernac, "E-riigikassa massmaksete export (XML)")
             .Description.Add(SAFLanguageEnum.safLitEnglish, "E-riigikassa massmaksete eksport (XML)")
-            .Description.Add(SAFLanguageEnum.safLitRussian, "E-riigikassa export (XML)")
+            .Description.Add(SAFLanguageEnum.safLitRussian, "E-riigikassa massmaksete export (XML)")
         End With
         types.Add(typeInfo)
 

@@ -221,8 +221,8 @@ Public Class M3Export
                 GoTo lblNexRecord
             End If
 
-            ' The document date in DD.MM.YYYY is used in error messages. It is reformatted to
-            ' YYYYMMDD later for the value-date tag.
+            ' The document date in DD.MM.YYYY is used in error messages. The date itself is
+            ' formatted to YYYYMMDD later for the value-date tag.
             tmp3 = Check(VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "DD.MM.YYYY"))
 
             If tmp3 = "" Then
@@ -332,7 +332,7 @@ Public Class M3Export
                 GoTo lblNexRecord
             End If
 
-            tmp3 = VB6Helper.VB6Helper.Vb6Format(tmp3, "YYYYMMDD")
+            tmp3 = VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "YYYYMMDD")
 
             ' tag document number
             ExtraStr = ExtraStr & WriteTag("dok_number", DokNumber, 0, 8, False)

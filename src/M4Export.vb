@@ -438,7 +438,7 @@ Public Class M4Export
           GoTo SkipDoc
         End If
 
-        dtmEndDate = Vb6Format(dtmEndDate, "YYYYMMDD")
+        dtmEndDate = Vb6Format(.Field("DocDate"), "YYYYMMDD")
 
 
         TextLine = TextLine & WriteTag("dok_number", DocListNo, 0, 8, False)
