@@ -328,6 +328,7 @@ Public Class M5Export
             MsgText = ""
 
             fileadded = False
+            IsOK = False
 
             ' PackageSum is a String, so 0 is stored as "0". It is converted with CDbl on every
             ' addition.
@@ -944,7 +945,7 @@ NextRow3:
                 If Trim(RefNo) <> "" Then
                     MsgText = MsgText & WriteTag("viitenumber", RefNo, 0, 20, True)
                 End If
-                MsgText = MsgText & WriteTag("maksja_viitenumber", CStr(.Field("id")), 0, 20, True)
+                MsgText = MsgText & WriteTag("maksja_viitenumber", CStr(MainRS.Field("ID")), 0, 20, True)
                 MsgText = MsgText & WriteTag("vaartuspaev", AccRelDate, 0, 0, True)
                 If StateRefStr <> "" Then
                     MsgText = MsgText & WriteTag("rk_viitenumber", StateRefStr, 0, 40, True)
@@ -1154,25 +1155,27 @@ NextLoop:
             If SExpFile IsNot Nothing Then
                 SExpFile.Close()
             End If
-            ' Settings are saved even when the bank was skipped by NextLoop. In that case they
-            ' hold whatever ExpStr and StateRefStr contained when the jump was made.
-            Select Case CRRa
-                Case 1
-                    SAFSettings.SettingsValue("M5ExportHExplanation", Nothing) = ExpStr
-                    SAFSettings.SettingsValue("M5ExportHStateRefNo", Nothing) = StateRefStr
-                Case 2
-                    SAFSettings.SettingsValue("M5ExportYExplanation", Nothing) = ExpStr
-                    SAFSettings.SettingsValue("M5ExportYStateRefNo", Nothing) = StateRefStr
-                Case 3
-                    SAFSettings.SettingsValue("M5ExportNExplanation", Nothing) = ExpStr
-                    SAFSettings.SettingsValue("M5ExportNStateRefNo", Nothing) = StateRefStr
-                Case 4
-                    SAFSettings.SettingsValue("M5ExportSExplanation", Nothing) = ExpStr
-                    SAFSettings.SettingsValue("M5ExportSStateRefNo", Nothing) = StateRefStr
-                Case 5
-                    SAFSettings.SettingsValue("M5ExportOExplanation", Nothing) = ExpStr
-                    SAFSettings.SettingsValue("M5ExportOStateRefNo", Nothing) = StateRefStr
-            End Select
+            ' Settings are saved only for a bank whose texts were loaded and confirmed in the
+            ' dialog, so a bank skipped by NextLoop keeps its own.
+            If IsOK Then
+                Select Case CRRa
+                    Case 1
+                        SAFSettings.SettingsValue("M5ExportHExplanation", Nothing) = ExpStr
+                        SAFSettings.SettingsValue("M5ExportHStateRefNo", Nothing) = StateRefStr
+                    Case 2
+                        SAFSettings.SettingsValue("M5ExportYExplanation", Nothing) = ExpStr
+                        SAFSettings.SettingsValue("M5ExportYStateRefNo", Nothing) = StateRefStr
+                    Case 3
+                        SAFSettings.SettingsValue("M5ExportNExplanation", Nothing) = ExpStr
+                        SAFSettings.SettingsValue("M5ExportNStateRefNo", Nothing) = StateRefStr
+                    Case 4
+                        SAFSettings.SettingsValue("M5ExportSExplanation", Nothing) = ExpStr
+                        SAFSettings.SettingsValue("M5ExportSStateRefNo", Nothing) = StateRefStr
+                    Case 5
+                        SAFSettings.SettingsValue("M5ExportOExplanation", Nothing) = ExpStr
+                        SAFSettings.SettingsValue("M5ExportOStateRefNo", Nothing) = StateRefStr
+                End Select
+            End If
         Next CRRa
         ' The success message appears only when no row or total has been rejected in any bank.
         If Trim(ErrStr) = "" Then

@@ -51,6 +51,7 @@ Public Class M5ExportTests
 <valuuta_kood>EUR</valuuta_kood>
 <summa>125055</summa>
 <makse_selgitus>Salary</makse_selgitus>
+<maksja_viitenumber>1</maksja_viitenumber>
 <vaartuspaev>20260305</vaartuspaev>
 <rk_viitenumber>RK-7</rk_viitenumber>
 <massmakse_read>
