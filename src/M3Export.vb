@@ -33,16 +33,16 @@ Public Class M3Export
         End Set
     End Property
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams()
         ' The export dialog offers XML files through this mask.
         SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(UIStrings.safStrings.strFileMaskM, "", "")
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
 
@@ -57,14 +57,14 @@ Public Class M3Export
         Dim ProcPercent As Double
         Dim LineNo As Integer
         Dim MyFile As System.IO.StreamWriter
-        Dim ExtraStr, tmp1, tmp2, tmp3, tmp5, tmp6, DokNumber, DokKP, HEADER, ERROR_Renamed, SUMMA, VALUUTA, MAKSESELGITUS, VIITENUMBER, MAKSJAPANGAKONTO As String
-        Dim SAAJAPANGAKONTO, SAAJANIMI, SAAJAREGNR, PANGANIMI, MAKSETYYP, RKVIITENUMBER As String
+        Dim ExtraStr, PANGAKOOD, SAAJAPANGAKONTO, KUUPAEV, MAKSEKULU, DokNumber, DokKP, HEADER, ERRORS, SUMMA, VALUUTA, MAKSESELGITUS, VIITENUMBER, MAKSJAPANGAKONTO As String
+        Dim SAAJAPANGANIMI, SAAJANIMI, SAAJAREGNR, SAAJAADRESS, MAKSETYYP, RKVIITENUMBER As String
         Dim bFirstWrite As Boolean
         Dim strErrMsg As String
         Dim bIsFileOpen As Boolean
 
         MyFile = Nothing
-        ERROR_Renamed = ""
+        ERRORS = ""
 
         On Error GoTo lblErr1
 
@@ -187,11 +187,10 @@ Public Class M3Export
             End If
 
             ExtraStr = ""
-            tmp5 = ""
             MAKSJAPANGAKONTO = ""
-            tmp1 = ""
-            tmp2 = ""
+            PANGAKOOD = ""
             SAAJAPANGAKONTO = ""
+            SAAJAPANGANIMI = ""
             DokNumber = ""
             DokKP = ""
             SUMMA = ""
@@ -200,9 +199,9 @@ Public Class M3Export
             VIITENUMBER = ""
             SAAJANIMI = ""
             SAAJAREGNR = ""
-            PANGANIMI = ""
-            tmp3 = ""
-            tmp6 = ""
+            SAAJAADRESS = ""
+            KUUPAEV = ""
+            MAKSEKULU = ""
             RKVIITENUMBER = ""
             MAKSETYYP = ""
 
@@ -217,16 +216,16 @@ Public Class M3Export
             ' Each failed check appends one line to the error log and skips the document. Nothing
             ' for it has been written yet, so no partial entry reaches the file.
             If DokNumber = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & SStr(UIStrings.safStrings.msg_DocNo)
+                ERRORS = ERRORS & vbCrLf & SStr(UIStrings.safStrings.msg_DocNo)
                 GoTo lblNexRecord
             End If
 
             ' The document date in DD.MM.YYYY is used in error messages. The date itself is
             ' formatted to YYYYMMDD later for the value-date tag.
-            tmp3 = Check(VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "DD.MM.YYYY"))
+            KUUPAEV = Check(VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "DD.MM.YYYY"))
 
-            If tmp3 = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " - " & SStr(UIStrings.safStrings.msg_Date)
+            If KUUPAEV = "" Then
+                ERRORS = ERRORS & vbCrLf & DokNumber & " - " & SStr(UIStrings.safStrings.msg_Date)
                 GoTo lblNexRecord
             End If
 
@@ -236,20 +235,20 @@ Public Class M3Export
             ' amount
             SUMMA = Check(CDbl(SAFServFunctions.Round(oRs.Field("TotalAmount"), 2)) * 100)
             If SUMMA = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
                 GoTo lblNexRecord
             ElseIf Len(SUMMA) > 15 Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.msg_AmountLen)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.msg_AmountLen)
                 GoTo lblNexRecord
             ElseIf SUMMA <= 0 Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.msg_AmountNeg)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.msg_AmountNeg)
                 GoTo lblNexRecord
             End If
 
             ' currency
             VALUUTA = Check(oRs.Field("GRCurrency.Code"))
             If VALUUTA = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.str_ErrCurrencyMissing)
                 GoTo lblNexRecord
             End If
 
@@ -259,23 +258,23 @@ Public Class M3Export
             VIITENUMBER = Check(oRs.Field("ReferenceNo"))
             ' A document needs at least one of reference number or explanation.
             If VIITENUMBER = "" And MAKSESELGITUS = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.msg_RefNoExpl)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.msg_RefNoExpl)
                 GoTo lblNexRecord
             End If
 
             ' receiver's name
             SAAJANIMI = Check(oRs.Field("PartnerName"))
             If SAAJANIMI = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.msg_PartnerName)
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.msg_PartnerName)
                 GoTo lblNexRecord
             End If
             ' receiver's reg.number or personal identity code
             SAAJAREGNR = Check(oRs.Field("Partner.REGNO"))
             ' receiver's address
-            PANGANIMI = Check(oRs.Field("PartnerAddr"))
+            SAAJAADRESS = Check(oRs.Field("PartnerAddr"))
 
             ' receiver's bank name
-            SAAJAPANGAKONTO = Check(oRs.Field("PartnerBAcc.GRBank.Name"))
+            SAAJAPANGANIMI = Check(oRs.Field("PartnerBAcc.GRBank.Name"))
             ' payment type
             MAKSETYYP = Check(oRs.Field("PaymentType"))
             ' U and E map to K, and any other value, including empty, maps to T.
@@ -287,16 +286,16 @@ Public Class M3Export
                 MAKSETYYP = "T"
             End If
             ' commission fee for payment
-            tmp6 = Check(oRs.Field("PaymentCost"))
+            MAKSEKULU = Check(oRs.Field("PaymentCost"))
             ' SHR maps to K, OUR to M and BEN to S. Anything else gives an empty value.
-            If tmp6 = "SHR" Then
-                tmp6 = "K"
-            ElseIf tmp6 = "OUR" Then
-                tmp6 = "M"
-            ElseIf tmp6 = "BEN" Then
-                tmp6 = "S"
+            If MAKSEKULU = "SHR" Then
+                MAKSEKULU = "K"
+            ElseIf MAKSEKULU = "OUR" Then
+                MAKSEKULU = "M"
+            ElseIf MAKSEKULU = "BEN" Then
+                MAKSEKULU = "S"
             Else
-                tmp6 = ""
+                MAKSEKULU = ""
             End If
 
             ' Receiver's reference number
@@ -306,19 +305,19 @@ Public Class M3Export
             MAKSJAPANGAKONTO = Check(oRs.Field("OwnerBAcc.BankAccNo"))
 
             ' receiver's bank account
-            tmp2 = Check(oRs.Field("PartnerBAcc.BankAccNo"))
-            ' tmp1 is cleared for every document, so this lookup always runs. A receiver account
+            SAAJAPANGAKONTO = Check(oRs.Field("PartnerBAcc.BankAccNo"))
+            ' PANGAKOOD is cleared for every document, so this lookup always runs. A receiver account
             ' already on the document is kept, and the query only fills one that is missing. The
             ' partner's default account wins, then one shown in reports, then the lowest ID.
-            If Trim(tmp1) = "" Or Trim(tmp2) = "" Then
+            If Trim(PANGAKOOD) = "" Or Trim(SAAJAPANGAKONTO) = "" Then
                 With mSAFConnect.Parent
                     Dim strSQL As String = "SELECT TOP 1 B.Code AS BankCode, A.BankAccNo AS BAccNo FROM GRBank B  inner join GRBankAccount A on b.id=a.idgrbank where  A.IDGRCompany=" & CLng(oRs.Field("IDPartner")) & " ORDER BY ABS(A.IsDefault) DESC, ABS(A.ShowInReport) DESC, A.ID"
                     Dim rsTemp As ISAFObject = .InitObject(strSQL, "", "", "", SAFRecordSetType.saForwardOnly)
                     With rsTemp
                         If Not .EOF Then
-                            tmp1 = Check(.Field("BankCode"))
-                            If tmp2 = "" Then
-                                tmp2 = Check(.Field("BAccNo"))
+                            PANGAKOOD = Check(.Field("BankCode"))
+                            If SAAJAPANGAKONTO = "" Then
+                                SAAJAPANGAKONTO = Check(.Field("BAccNo"))
                             End If
                         End If
                     End With
@@ -327,12 +326,12 @@ Public Class M3Export
             End If
 
             ' A document still without a receiver account after the lookup is skipped.
-            If Trim(tmp2) = "" Then
-                ERROR_Renamed = ERROR_Renamed & vbCrLf & DokNumber & " " & tmp3 & " - " & SStr(UIStrings.safStrings.str_ErrPartnerBAccMissing)
+            If Trim(SAAJAPANGAKONTO) = "" Then
+                ERRORS = ERRORS & vbCrLf & DokNumber & " " & KUUPAEV & " - " & SStr(UIStrings.safStrings.str_ErrPartnerBAccMissing)
                 GoTo lblNexRecord
             End If
 
-            tmp3 = VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "YYYYMMDD")
+            KUUPAEV = VB6Helper.VB6Helper.Vb6Format(oRs.Field("DocDate"), "YYYYMMDD")
 
             ' tag document number
             ExtraStr = ExtraStr & WriteTag("dok_number", DokNumber, 0, 8, False)
@@ -356,7 +355,7 @@ Public Class M3Export
             ExtraStr = ExtraStr & WriteTag("maksja_pangakonto", MAKSJAPANGAKONTO, 0, 34, True)
 
             ' tag receiver's account
-            ExtraStr = ExtraStr & WriteTag("saaja_pangakonto", tmp2, 0, 34, True)
+            ExtraStr = ExtraStr & WriteTag("saaja_pangakonto", SAAJAPANGAKONTO, 0, 34, True)
 
             ' tag receiver's name
             ExtraStr = ExtraStr & WriteTag("saaja_nimi", SAAJANIMI, 0, 70, True)
@@ -365,10 +364,10 @@ Public Class M3Export
             ExtraStr = ExtraStr & WriteTag("saaja_reg_nr", SAAJAREGNR, 0, 11, True)
 
             ' tag receiver's bank name
-            ExtraStr = ExtraStr & WriteTag("saaja_pank_nimi", SAAJAPANGAKONTO, 0, 34, True)
+            ExtraStr = ExtraStr & WriteTag("saaja_pank_nimi", SAAJAPANGANIMI, 0, 34, True)
 
             ' tag payment date
-            ExtraStr = ExtraStr & WriteTag("vaartuspaev", tmp3, 0, 0, True)
+            ExtraStr = ExtraStr & WriteTag("vaartuspaev", KUUPAEV, 0, 0, True)
 
             ' tag payment type
             ExtraStr = ExtraStr & WriteTag("makse_tyyp", MAKSETYYP, 0, 1, True)
@@ -436,7 +435,7 @@ lblNexRecord:
         ' produced an error.
         If bOnlyOutGou = True Then
             mCallback.MsgBox(1, SStr(UIStrings.safStrings.msg_OutGousOnly), SAFMsgBoxStyle.vbExclamation + SAFMsgBoxStyle.vbOKOnly, "", "", 0)
-        ElseIf Trim(ERROR_Renamed) = "" Then
+        ElseIf Trim(ERRORS) = "" Then
             mCallback.MsgBox(1, SStr(UIStrings.safStrings.str_ExportOK), SAFMsgBoxStyle.vbInformation + SAFMsgBoxStyle.vbOKOnly, "", "", 0)
         End If
 
@@ -450,15 +449,15 @@ lblExit:
 
         ' Validation errors are appended to FileName.err with a timestamp and shown in a dialog.
         ' Documents that passed are still in the export file.
-        If Trim(ERROR_Renamed) <> "" Then
+        If Trim(ERRORS) <> "" Then
             MyFile = New System.IO.StreamWriter(FileName & ".err", True)
-            MyFile.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbCrLf & ERROR_Renamed)
+            MyFile.WriteLine("****** Errors " & Today() & " " & TimeOfDay() & " ******" & vbCrLf & ERRORS)
             MyFile.Close()
             If Not (mCallback Is Nothing) Then
                 mCallback.Notify(124, enuSAFNotifies.snfAppend, " ", Nothing)
                 mCallback.Notify(124, enuSAFNotifies.snfNone, "", Nothing)
                 Dim frm1 As SAFCompNET.frmImpMessagesBase = New SAFCompNET.frmImpMessagesBase
-                frm1.Messages = ERROR_Renamed
+                frm1.Messages = ERRORS
                 frm1.ShowDialog()
                 frm1.Dispose()
 
