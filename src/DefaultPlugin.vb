@@ -8,9 +8,9 @@ Public Class DefaultPlugin
 
     Public Sub New()
         ' UI strings are loaded at construction, before any CreatePlugin call sets their language.
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         Call UIStrings.LoadSAFStrings()
     End Sub
     Private Function CreatePlugin(ByVal Name As String, Optional ByVal Language As SAFLanguageEnum = SAFLanguageEnum.safLitVernac) As ISAFImportExportNET Implements ISAFPluginNET.CreatePlugin

@@ -19,17 +19,17 @@ Public Class M4Export
   Dim mProperties As SAFParamsTypeLib.ISAFParams
   Dim mSAFConnect As SAFTypeLibNET.ISAFConnect
 
-  Private Sub Class_Initialize_Renamed()
+  Private Sub Class_Initialize()
     mProperties = VB6Helper.VB6Helper.CreateParams()
     SAFServFunctions.ParamsValue(mProperties, "FileMask") = SStr(safStrings.strFileMaskF, "", "")
   End Sub
 
   Public Sub New()
     MyBase.New()
-    Class_Initialize_Renamed()
+    Class_Initialize()
   End Sub
 
-  Private Sub Class_Terminate_Renamed()
+  Private Sub Class_Terminate()
     mProperties = Nothing
   End Sub
 

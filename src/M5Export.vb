@@ -39,22 +39,22 @@ Public Class M5Export
     ''' Sets the FileMask parameter as soon as the object is created, before the host reads
     ''' Properties.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mProperties = VB6Helper.VB6Helper.CreateParams
         SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.strFileMask, "", "")
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
     ''' <summary>
     ''' Releases the parameter object when the instance is finalized.
     ''' </summary>
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mProperties = Nothing
     End Sub
     Protected Overrides Sub Finalize()
-        Class_Terminate_Renamed()
+        Class_Terminate()
         MyBase.Finalize()
     End Sub
 
