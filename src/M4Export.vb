@@ -53,14 +53,14 @@ Public Class M4Export
   ''' expression, or Nothing to use the object's current filter.
   ''' </summary>
   Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
-    Dim iCurBank As Integer
+    Dim IDGRCompany As Integer
     Dim rsDocs As SAFTypeLibNET.ISAFObject
 
     Dim sSQL As String
     Dim i As Integer
     Dim IsAll As Boolean
 
-    Dim count As Double
+    Dim StepPercent As Double
     Dim progress As Integer
     Dim TextLine As String
 
@@ -68,14 +68,14 @@ Public Class M4Export
 
     Dim dlgRes As SAFTypeLibNET.SAFMsgBoxResult
     Dim fOpen As Boolean
-    Dim IsOK As Boolean
+    Dim IsFileOpen As Boolean
     Dim KeepState As Boolean
 
     Dim tOut As IO.StreamWriter
 
-    Dim no As String
+    Dim sRegNo As String
     Dim sCompName As String
-    Dim AnyData As Boolean
+    Dim NoOutGo As Boolean
 
     Dim wrstr As String
     Dim sFileDate As String
@@ -88,21 +88,17 @@ Public Class M4Export
     Dim ExplanationStr As String
     Dim PartnerName As String
     Dim Country As String
-    Dim SaajaNimi As String
-    Dim SaajaAddress As String
 
-    Dim rsMess As frmImpMessagesBase
+    Dim frmMess As frmImpMessagesBase
 
-    Dim sMakseOSTIKSaaja As String
+    Dim sPartnerRegNo As String
     Dim vrRef As String
     Dim sAddress As String
-    Dim vrDate As String
 
     Dim sCurBankName As String
     Dim sCurBankCode As String
     Dim sBankAccNo As String
     Dim sPartnerBankCode As String
-    Dim vrCurrency As String
     Dim sPartnerBankAccNo As String
 
     Dim sCurPbalanceCode As String
@@ -111,11 +107,11 @@ Public Class M4Export
     Dim sPaymentType As String
     Dim sCurPaymentCost As String
 
-    Dim sMode As String = ""
+    Dim sSelection As String = ""
 
     Dim SAFExceptionText As String
 
-    Dim rsPartnerOwner As SAFTypeLibNET.ISAFObject
+    Dim rsPartnerBAcc As SAFTypeLibNET.ISAFObject
 
     Dim tmp() As String
 
@@ -155,7 +151,7 @@ Public Class M4Export
     If IsNothing(Selection) = False Then
       If IsArray(Selection) Then
         For i = LBound(CType(Selection, Array)) To UBound(CType(Selection, Array))
-          sMode = sMode & "," & CStr(CType(Selection, Array).GetValue(i))
+          sSelection = sSelection & "," & CStr(CType(Selection, Array).GetValue(i))
         Next
 
         ' After the loop, i is one past UBound. For a zero-based array, i = 1 therefore means a
@@ -164,7 +160,7 @@ Public Class M4Export
           SAFServFunctions.ParamsValue(mProperties, "Refresh") = "RefreshCurrent"
         End If
 
-        sSQL = "ID IN (" + Mid(sMode, 2) + ")"
+        sSQL = "ID IN (" + Mid(sSelection, 2) + ")"
       ElseIf IsNumeric(Selection) Then
         sSQL = "ID=" + CStr(Selection)
         SAFServFunctions.ParamsValue(mProperties, "Refresh") = "RefreshCurrent"
@@ -184,10 +180,10 @@ Public Class M4Export
     If rsDocs.Count <> 0 Then
       ' This is the percent per progress step, with one extra step reserved. For example, 4
       ' documents give 100 / 5 = 20.
-      count = 100 / (rsDocs.Count + 1)
+      StepPercent = 100 / (rsDocs.Count + 1)
       progress = 2
     Else
-      mCallback.MsgBox(1, SStr(safStrings.msg_DontExist), CType(MsgBoxStyle.Exclamation, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+      mCallback.MsgBox(1, SStr(safStrings.msg_DontExist), SAFTypeLibNET.SAFMsgBoxStyle.vbExclamation, "", "", 0)
       GoTo ExitSub
     End If
 
@@ -197,8 +193,8 @@ Public Class M4Export
     On Error Resume Next
 
     If IO.File.Exists(FileName) Then
-      dlgRes = mCallback.MsgBox(1, SStr(safStrings.msg_OverwriteFile, FileName), CType(MsgBoxStyle.YesNo Or MsgBoxStyle.Question, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
-      If dlgRes = CType(MsgBoxResult.No, SAFTypeLibNET.SAFMsgBoxResult) Then GoTo ExitSub
+      dlgRes = mCallback.MsgBox(1, SStr(safStrings.msg_OverwriteFile, FileName), SAFTypeLibNET.SAFMsgBoxStyle.vbYesNo Or SAFTypeLibNET.SAFMsgBoxStyle.vbQuestion, "", "", 0)
+      If dlgRes = SAFTypeLibNET.SAFMsgBoxResult.vbNo Then GoTo ExitSub
     End If
 
     If mCallback IsNot Nothing Then
@@ -217,45 +213,44 @@ Public Class M4Export
 
       ' The payer is the owner company from the user option. Its REGNO and NAME must both be
       ' filled in, or nothing is exported.
-      iCurBank = CType(.SAFConnect.GetOption(.SAFConnect.UserID, "Owner", "GRCompany", "", False), Integer)
-      rsCompName = .SAFConnect.Parent.InitObject("SELECT REGNO,NAME from GRCOMPANY WHERE ID=" & CStr(iCurBank), "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFDynamicRS)
+      IDGRCompany = CType(.SAFConnect.GetOption(.SAFConnect.UserID, "Owner", "GRCompany", "", False), Integer)
+      rsCompName = .SAFConnect.Parent.InitObject("SELECT REGNO,NAME from GRCOMPANY WHERE ID=" & CStr(IDGRCompany), "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFDynamicRS)
 
-      no = Check(rsCompName.Field("REGNO"))
-      If no = "" Then
-        mCallback.MsgBox(1, SStr(safStrings.msg_RegNo), CType(MsgBoxStyle.Exclamation, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+      sRegNo = Check(rsCompName.Field("REGNO"))
+      If sRegNo = "" Then
+        mCallback.MsgBox(1, SStr(safStrings.msg_RegNo), SAFTypeLibNET.SAFMsgBoxStyle.vbExclamation, "", "", 0)
         GoTo ExitSub
       End If
 
       sCompName = Check(rsCompName.Field("NAME"))
       If sCompName = "" Then
-        mCallback.MsgBox(1, SStr(safStrings.msg_Name), CType(MsgBoxStyle.Exclamation, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+        mCallback.MsgBox(1, SStr(safStrings.msg_Name), SAFTypeLibNET.SAFMsgBoxStyle.vbExclamation, "", "", 0)
         GoTo ExitSub
       End If
 
-      TextLine = TextLine & WriteTag("maksja", sCompName, 0, 80, True) & WriteTag("maksja_reg_nr", no, 0, 15, True)
+      TextLine = TextLine & WriteTag("maksja", sCompName, 0, 80, True) & WriteTag("maksja_reg_nr", sRegNo, 0, 15, True)
 
       ' The file header is kept in wrstr and written only in front of the first accepted document.
       wrstr = TextLine
 
-      ' AnyData stays True only if no document in the set is outgoing. That case triggers the
+      ' NoOutGo stays True only if no document in the set is outgoing. That case triggers the
       ' "outgoing only" message.
-      AnyData = True
+      NoOutGo = True
 
       While Not .EOF
 
         If CInt(.Field("IsOutGo")) = 0 Then
           GoTo SkipDoc
         ElseIf CStr(.Field("DocState")) <> "H" AndAlso IsAll Then
-          AnyData = False
+          NoOutGo = False
           GoTo SkipDoc
         Else
-          AnyData = False
+          NoOutGo = False
         End If
 
 
         TextLine = ""
 
-        vrCurrency = ""
         sBankAccNo = ""
         sPartnerBankCode = ""
         sPartnerBankAccNo = ""
@@ -268,7 +263,7 @@ Public Class M4Export
         ExplanationStr = ""
         vrRef = ""
         PartnerName = ""
-        sMakseOSTIKSaaja = ""
+        sPartnerRegNo = ""
         sAddress = ""
         dtmEndDate = ""
         sCurPaymentCost = ""
@@ -277,13 +272,6 @@ Public Class M4Export
         sCurPbalanceCode = ""
         sPaymentType = ""
         Country = ""
-
-        vrDate = ""
-
-        SaajaNimi = ""
-
-        SaajaAddress = ""
-
 
         '1.section
         TextLine = TextLine & "<maksekorraldus>" & vbCrLf
@@ -355,7 +343,7 @@ Public Class M4Export
         End If
 
         'Reg no
-        sMakseOSTIKSaaja = Check(.Field("Partner.REGNO"))
+        sPartnerRegNo = Check(.Field("Partner.REGNO"))
 
         'Address
         sAddress = Check(.Field("PartnerAddr"))
@@ -405,18 +393,18 @@ Public Class M4Export
         ' it. Its account number is used only when the document has none.
         If Trim(sPartnerBankCode) = "" OrElse Trim(sPartnerBankAccNo) = "" Then
           ' The partner's default account wins, then one shown in reports, then the lowest ID.
-          rsPartnerOwner = mSAFConnect.Parent.InitObject("SELECT TOP 1 B.Code AS BankCode, A.BankAccNo AS BAccNo FROM GRBank B inner join GRBankAccount A on B.ID=A.IDGRBank WHERE " & _
+          rsPartnerBAcc = mSAFConnect.Parent.InitObject("SELECT TOP 1 B.Code AS BankCode, A.BankAccNo AS BAccNo FROM GRBank B inner join GRBankAccount A on B.ID=A.IDGRBank WHERE " & _
                                                             " A.IDGRCompany=" & CStr(.Field("IDPartner")) & " " & _
                                                             "ORDER BY ABS(A.IsDefault) DESC, ABS(A.ShowInReport) DESC, A.ID", "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFReadOnlyRS)
 
-          If Not rsPartnerOwner.EOF Then
-            sPartnerBankCode = Check(rsPartnerOwner.Field("BankCode"))
+          If Not rsPartnerBAcc.EOF Then
+            sPartnerBankCode = Check(rsPartnerBAcc.Field("BankCode"))
             If Trim(sPartnerBankAccNo) = "" Then
-              sPartnerBankAccNo = Check(rsPartnerOwner.Field("BAccNo"))
+              sPartnerBankAccNo = Check(rsPartnerBAcc.Field("BAccNo"))
             End If
           End If
 
-          rsPartnerOwner = Nothing
+          rsPartnerBAcc = Nothing
         End If
         If Trim(sPartnerBankAccNo) = "" Then
           errmsg = errmsg + vbCrLf + DocListNo + " " + dtmEndDate + " - " + SStr(safStrings.str_ErrPartnerBAccMissing)
@@ -451,7 +439,7 @@ Public Class M4Export
         TextLine = TextLine & WriteTag("maksja_pangakonto", sBankAccNo, 0, 34, True)
         TextLine = TextLine & WriteTag("saaja_pangakonto", sPartnerBankAccNo, 0, 34, True)
         TextLine = TextLine & WriteTag("saaja_nimi", PartnerName, 0, 35, True)
-        TextLine = TextLine & WriteTag("saaja_reg_nr", sMakseOSTIKSaaja, 0, 11, True)
+        TextLine = TextLine & WriteTag("saaja_reg_nr", sPartnerRegNo, 0, 11, True)
         TextLine = TextLine & WriteTag("saaja_aadress", sAddress, 0, 105, True)
         TextLine = TextLine & WriteTag("saaja_pank_nimi", sCurBankName, 0, 140, True)
         TextLine = TextLine & WriteTag("saaja_pank_kood", sCurBankCode, 0, 11, True)
@@ -473,7 +461,7 @@ Public Class M4Export
         On Error GoTo GlobalError
         If Not fOpen Then
           tOut = New IO.StreamWriter(FileName, False, System.Text.Encoding.UTF8)
-          IsOK = True
+          IsFileOpen = True
           fOpen = True
           TextLine = wrstr & TextLine
           wrstr = ""
@@ -509,7 +497,7 @@ SkipDoc:
 
         ' A False return cancels the export. Documents already written and updated stay that way,
         ' and the footer is not written.
-        If Not mCallback.Notify(123, enuSAFNotifies.SAFProgress, SStr(safStrings.msg_Export) & Vb6Format(count * (progress - 1), "###") & " %", Nothing) Then
+        If Not mCallback.Notify(123, enuSAFNotifies.SAFProgress, SStr(safStrings.msg_Export) & Vb6Format(StepPercent * (progress - 1), "###") & " %", Nothing) Then
           GoTo ExitSub
         End If
 
@@ -522,12 +510,12 @@ SkipDoc:
 
     End With
 
-    If AnyData Then
-      mCallback.MsgBox(1, SStr(safStrings.msg_OutGousOnly), CType(MsgBoxStyle.Exclamation, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+    If NoOutGo Then
+      mCallback.MsgBox(1, SStr(safStrings.msg_OutGousOnly), SAFTypeLibNET.SAFMsgBoxStyle.vbExclamation, "", "", 0)
     Else
       'Print documents state
       If Trim(errmsg) = "" Then
-        mCallback.MsgBox(1, SStr(safStrings.str_ExportOK), CType(MsgBoxStyle.Information, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+        mCallback.MsgBox(1, SStr(safStrings.str_ExportOK), SAFTypeLibNET.SAFMsgBoxStyle.vbInformation, "", "", 0)
       End If
     End If
 
@@ -538,7 +526,7 @@ ExitSub:
     If tOut IsNot Nothing Then
       tOut.Close()
     End If
-    IsOK = False
+    IsFileOpen = False
 
     If Trim(errmsg) <> "" Then
       ' The error file is opened for appending, so each run adds a timestamped block.
@@ -549,12 +537,12 @@ ExitSub:
       If mCallback IsNot Nothing Then
         mCallback.Notify(124, enuSAFNotifies.SAFMessage, " ", Nothing)
         mCallback.Notify(124, enuSAFNotifies.SAFField, "", Nothing)
-        rsMess = New frmImpMessagesBase
-        rsMess.Messages = errmsg
-        rsMess.ShowDialog()
+        frmMess = New frmImpMessagesBase
+        frmMess.Messages = errmsg
+        frmMess.ShowDialog()
 
-        rsMess.Dispose()
-        rsMess = Nothing
+        frmMess.Dispose()
+        frmMess = Nothing
       End If
 
     End If
@@ -568,12 +556,12 @@ GlobalError:
     ' skips a failure below, such as an error log that cannot be written.
     On Error GoTo -1
     On Error Resume Next
-    ' IsOK is reset after the first close, so this close happens only on the direct error path.
-    If IsOK Then
+    ' IsFileOpen is reset after the first close, so this close happens only on the direct error path.
+    If IsFileOpen Then
       If tOut IsNot Nothing Then
         tOut.Close()
       End If
-      IsOK = False
+      IsFileOpen = False
     End If
 
     rsDocs = Nothing
@@ -589,7 +577,7 @@ GlobalError:
 
       If mCallback IsNot Nothing Then
         mCallback.Notify(124, enuSAFNotifies.SAFMessage, " ", Nothing)
-        mCallback.MsgBox(124, SAFExceptionText + vbCrLf + Err.Description, CType(MsgBoxStyle.Exclamation, SAFTypeLibNET.SAFMsgBoxStyle), "", "", 0)
+        mCallback.MsgBox(124, SAFExceptionText + vbCrLf + Err.Description, SAFTypeLibNET.SAFMsgBoxStyle.vbExclamation, "", "", 0)
       End If
 
     End If
