@@ -71,29 +71,29 @@ Public Class M5Export
         Dim files As String
         Dim fileadded As Boolean
         Dim LHVRS, LuminorRS As ISAFObject
-        Dim Cmpr As Integer
+        Dim IDGRCompany As Integer
         Dim MuuRS As ISAFObject
         Dim RegNoStr, NameStr As String
         Dim ExportParams As ISAFParams
         Dim IsOK As Boolean
         Dim SEBRS, SwedbankRS As ISAFObject
-        Dim HR, FileBase As String
-        Dim RS1 As ISAFObject
+        Dim BankFilter, FileBase As String
+        Dim CompRS As ISAFObject
         Dim PackageSum As String
         Dim PercentF As Double
-        Dim CRRStep, CRRa As Integer
+        Dim CRRStep, BankNo As Integer
         Dim SAFSettings As New SAFSettings
         Dim SExpFile As StreamWriter = Nothing
         Dim BankAccNo, ReportD, RRcode As String
         Dim ErrStr As String = ""
-        Dim AccRelDate As String = ""
+        Dim ValueDate As String = ""
         Dim NowDt As String
-        Dim REF_NO As String = ""
+        Dim DocNo As String = ""
         Dim MsgHead As String
         Dim ExpStr As String = ""
         Dim IsExpFileOpen As Boolean
         Dim SelStr As String = ""
-        Dim RV As String
+        Dim HeaderStr As String
         Dim MainRS As ISAFObject
         Dim HoldBackID As Integer
         Dim tempfilter As String
@@ -157,7 +157,7 @@ Public Class M5Export
         MainRS = mSAFConnect.Parent.InitObject(SAFObject.SAFType, "", tempfilter, "", SAFRecordSetType.safUnbound)
 
         'SwedBank
-        HR = "(substring(P.BANKACCNO,5,2)='22' OR substring(P.BANKACCNO2,5,2)='22' OR substring(P.BANKACCNO3,5,2)='22')"
+        BankFilter = "(substring(P.BANKACCNO,5,2)='22' OR substring(P.BANKACCNO2,5,2)='22' OR substring(P.BANKACCNO3,5,2)='22')"
         ' A person is selected if any of their three accounts has the bank code at characters 5 to
         ' 6. For example, Mid("EE1222334455", 5, 2) is "22". The per-row checks below then narrow
         ' this to the one account chosen by liik. So a person with accounts at two banks can
@@ -173,7 +173,7 @@ Public Class M5Export
                                  "case when P.AccountOwner3='' then E.SURNAME else '' end as SurName3, " &
                                  "R.IDWRPerson, R.IDWRPAYHOLDBACK as liik, sum(R.AMOUNTBase) as Amount " &
                                  "FROM WPReportRow R LEFT JOIN WRPerson P ON R.IDWRPERSON=P.ID LEFT JOIN EREmployee E ON P.IDEREMPLOYEE=E.ID " &
-                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & HR &
+                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & BankFilter &
                                  " group by R.idwrperson, P.CODE,P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3, " &
                                  "P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2, P.IDWRPAYHOLDBACK3, R.IDWRPAYHOLDBACK, " &
                                  "case when P.AccountOwner='' then E.FIRSTNAME else P.AccountOwner end, " &
@@ -187,7 +187,7 @@ Public Class M5Export
 
         'SEB
 
-        HR = "(substring(P.BANKACCNO,5,2)='10' OR substring(P.BANKACCNO2,5,2)='10' OR substring(P.BANKACCNO3,5,2)='10')"
+        BankFilter = "(substring(P.BANKACCNO,5,2)='10' OR substring(P.BANKACCNO2,5,2)='10' OR substring(P.BANKACCNO3,5,2)='10')"
 
         SQLStr = "SELECT P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3," &
                                  "P.CODE, P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2,P.IDWRPAYHOLDBACK3, " &
@@ -199,7 +199,7 @@ Public Class M5Export
                                  "case when P.AccountOwner3='' then E.SURNAME else '' end as SurName3, " &
                                  "R.IDWRPerson, R.IDWRPAYHOLDBACK as liik, sum(R.AMOUNTBase) as Amount " &
                                  "FROM WPReportRow R LEFT JOIN WRPerson P ON R.IDWRPERSON=P.ID LEFT JOIN EREmployee E ON P.IDEREMPLOYEE=E.ID " &
-                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & HR &
+                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & BankFilter &
                                  " group by R.idwrperson, P.CODE,P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3, " &
                                  "P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2, P.IDWRPAYHOLDBACK3, R.IDWRPAYHOLDBACK, " &
                                  "case when P.AccountOwner='' then E.FIRSTNAME else P.AccountOwner end, " &
@@ -213,7 +213,7 @@ Public Class M5Export
 
         'Luminor
 
-        HR = "(substring(P.BANKACCNO,5,2)='96' OR substring(P.BANKACCNO2,5,2)='96' OR " &
+        BankFilter = "(substring(P.BANKACCNO,5,2)='96' OR substring(P.BANKACCNO2,5,2)='96' OR " &
               "substring(P.BANKACCNO3,5,2)='96' OR substring(P.BANKACCNO,5,2)='17' OR " &
               "substring(P.BANKACCNO2,5,2)='17' OR substring(P.BANKACCNO3,5,2)='17')"
         SQLStr = "SELECT P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3," &
@@ -227,7 +227,7 @@ Public Class M5Export
                                  "R.IDWRPerson, R.IDWRPAYHOLDBACK as liik, sum(R.AMOUNTBase) as Amount " &
                                  "FROM ((WPReportRow R LEFT JOIN WRPerson P ON R.IDWRPERSON=P.ID) " &
                                  "LEFT JOIN EREmployee E ON P.IDEREMPLOYEE=E.ID) " &
-                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & HR &
+                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & BankFilter &
                                  " group by R.idwrperson, P.CODE,P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3, " &
                                  "P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2, P.IDWRPAYHOLDBACK3, R.IDWRPAYHOLDBACK, " &
                                  "case when P.AccountOwner='' then E.FIRSTNAME else P.AccountOwner end, " &
@@ -240,7 +240,7 @@ Public Class M5Export
         LuminorRS = mSAFConnect.Parent.InitObject(SQLStr, "", "", "", SAFRecordSetType.safUnbound)
 
         'LHV
-        HR = "(substring(P.BANKACCNO,5,2)='77' OR substring(P.BANKACCNO2,5,2)='77' OR substring(P.BANKACCNO3,5,2)='77')"
+        BankFilter = "(substring(P.BANKACCNO,5,2)='77' OR substring(P.BANKACCNO2,5,2)='77' OR substring(P.BANKACCNO3,5,2)='77')"
 
         SQLStr = "SELECT P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3," &
                                  "P.CODE, P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2,P.IDWRPAYHOLDBACK3, " &
@@ -252,7 +252,7 @@ Public Class M5Export
                                  "case when P.AccountOwner3='' then E.SURNAME else '' end as SurName3, " &
                                  "R.IDWRPerson, R.IDWRPAYHOLDBACK as liik, sum(R.AMOUNTBase) as Amount " &
                                  "FROM WPReportRow R LEFT JOIN WRPerson P ON R.IDWRPERSON=P.ID LEFT JOIN EREmployee E ON P.IDEREMPLOYEE=E.ID " &
-                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & HR &
+                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & BankFilter &
                                  " group by R.idwrperson, P.CODE,P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3, " &
                                  "P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2, P.IDWRPAYHOLDBACK3, R.IDWRPAYHOLDBACK, " &
                                  "case when P.AccountOwner='' then E.FIRSTNAME else P.AccountOwner end, " &
@@ -266,7 +266,7 @@ Public Class M5Export
 
         'Muu
 
-        HR = "((substring(P.BANKACCNO,5,2)<>'22' and substring(P.BANKACCNO,5,2)<>'10' and " &
+        BankFilter = "((substring(P.BANKACCNO,5,2)<>'22' and substring(P.BANKACCNO,5,2)<>'10' and " &
               "substring(P.BANKACCNO,5,2)<>'77' and substring(P.BANKACCNO,5,2)<>'96' and " &
               "substring(P.BANKACCNO,5,2)<>'17' and p.bankaccno<>'') " &
               "OR (substring(P.BANKACCNO2,5,2)<>'22' and substring(P.BANKACCNO2,5,2)<>'10' and " &
@@ -286,7 +286,7 @@ Public Class M5Export
                                  "case when P.AccountOwner3='' then E.SURNAME else '' end as SurName3, " &
                                  "R.IDWRPerson, R.IDWRPAYHOLDBACK as liik, sum(R.AMOUNTBase) as Amount " &
                                  "FROM WPReportRow R LEFT JOIN WRPerson P ON R.IDWRPERSON=P.ID LEFT JOIN EREmployee E ON P.IDEREMPLOYEE=E.ID " &
-                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & HR &
+                                 "WHERE R.IDWPREPORT=" & CStr(MainRS.Field("ID")) & " AND " & BankFilter &
                                  " group by R.idwrperson, P.CODE,P.BANKACCNO, P.BANKACCNO2, P.BANKACCNO3, " &
                                  "P.IDWRPAYHOLDBACK, P.IDWRPAYHOLDBACK2, P.IDWRPAYHOLDBACK3, R.IDWRPAYHOLDBACK, " &
                                  "case when P.AccountOwner='' then E.FIRSTNAME else P.AccountOwner end, " &
@@ -319,7 +319,7 @@ Public Class M5Export
             mCallback.Notify(123, enuSAFNotifies.safProgressStep, "", 1)
         End If
 
-        For CRRa = 1 To 5
+        For BankNo = 1 To 5
             ' From here on On Error Resume Next replaces the generr handler for the rest of the
             ' procedure. A failing statement (a CInt on a bad field) is skipped and the next one
             ' runs. generr is entered by jump only for errors raised before this point, or in
@@ -334,7 +334,7 @@ Public Class M5Export
             ' addition.
             PackageSum = 0
 
-            Select Case CRRa
+            Select Case BankNo
 
                 Case 1
                     'SwedBank
@@ -368,7 +368,7 @@ Public Class M5Export
                                 ' (liik differs from both IDWRPAYHOLDBACK2 and IDWRPAYHOLDBACK3).
                                 ' Any of these picks the main account. The Else branch is reached
                                 ' only when liik matches holdback 2 or 3, and holdback 2 wins if
-                                ' both match. The summing passes and the writing pass at 877 must
+                                ' both match. The summing passes and the writing pass below must
                                 ' keep the same grouping.
                                 If HoldBackID = 0 OrElse HoldBackID = CInt(.Field("IDWRPAYHOLDBACK")) _
                                     OrElse HoldBackID <> CInt(.Field("IDWRPAYHOLDBACK2")) _
@@ -429,7 +429,7 @@ Public Class M5Export
                                     GoTo NextRow
                                 ElseIf Len(ReportD) > 15 Then
                                     ' The 15-digit limit matches the length passed for saaja_summa
-                                    ' at 1001.
+                                    ' in the writing pass.
                                     GoTo NextRow
                                 ElseIf ReportD <= 0 Then
                                     GoTo NextRow
@@ -828,16 +828,16 @@ NextRow3:
 
                 ' The payer is the company set in the user's "Owner" option. A missing
                 ' registration number or name ends the whole export, not just this bank.
-                Cmpr = .SAFConnect.GetOption(.SAFConnect.UserID, "Owner", "GRCompany", "", False)
-                RS1 = .SAFConnect.Parent.InitObject("SELECT REGNO,NAME from GRCOMPANY WHERE ID=" & Cmpr, "", "", "", SAFRecordSetType.safReadOnly)
+                IDGRCompany = .SAFConnect.GetOption(.SAFConnect.UserID, "Owner", "GRCompany", "", False)
+                CompRS = .SAFConnect.Parent.InitObject("SELECT REGNO,NAME from GRCOMPANY WHERE ID=" & IDGRCompany, "", "", "", SAFRecordSetType.safReadOnly)
 
-                RegNoStr = Check(RS1.Field("REGNO"))
+                RegNoStr = Check(CompRS.Field("REGNO"))
                 If RegNoStr = "" Then
                     Call mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_RegNo), SAFMsgBoxStyle.safError + SAFMsgBoxStyle.safOKOnly, "", "", 0)
                     GoTo Finished
                 End If
 
-                NameStr = Check(RS1.Field("NAME"))
+                NameStr = Check(CompRS.Field("NAME"))
                 If NameStr = "" Then
                     mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_Name), SAFMsgBoxStyle.safError + SAFMsgBoxStyle.safOKOnly, "", "", 0)
                     GoTo Finished
@@ -848,12 +848,11 @@ NextRow3:
                 MsgText = MsgText & WriteTag("maksja", NameStr, 0, 80, True) & WriteTag("maksja_reg_nr", RegNoStr, 0, 15, True)
                 MsgText = MsgText & WriteTag("kirje_tunnus", "**M5", 0, 0, True)
 
-                ExportParams = Nothing
                 ExportParams = VB6Helper.VB6Helper.CreateParams
 
                 ' Each bank keeps its own explanation and state reference under its own settings
-                ' keys. These keys must match the ones saved at 1028, case for case.
-                Select Case CRRa
+                ' keys. These keys must match the ones saved at NextLoop, case for case.
+                Select Case BankNo
                     Case 1
                         ExpStr = SAFSettings.SettingsValue("M5ExportHExplanation", Nothing)
                         StateRefStr = SAFSettings.SettingsValue("M5ExportHStateRefNo", Nothing)
@@ -873,12 +872,12 @@ NextRow3:
 
                 ' The dialog repeats until a document number, a value date and either a reference
                 ' number or an explanation are filled. Cancel in the dialog or in either warning
-                ' ends the whole export; files already written for earlier banks remain. REF_NO,
+                ' ends the whole export; files already written for earlier banks remain. DocNo,
                 ' VDate and RefNo carry over as defaults from the previous bank, while the
                 ' explanation and state reference are loaded per bank.
                 Do
 
-                    SAFServFunctions.ParamsValue(ExportParams, "SourceDocNo") = REF_NO
+                    SAFServFunctions.ParamsValue(ExportParams, "SourceDocNo") = DocNo
                     SAFServFunctions.ParamsValue(ExportParams, "SourceDocNo", "mustexist") = True
                     SAFServFunctions.ParamsValue(ExportParams, "Explanation") = If(ExpStr = "", "Massmakse", ExpStr)
                     SAFServFunctions.ParamsValue(ExportParams, "ReferenceNo") = RefNo
@@ -892,7 +891,7 @@ NextRow3:
                     If mCallback.InputBox(123, ExportParams, SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safOKCancel, BankStr) Then
 
                         ExpStr = Check(SAFServFunctions.ParamsValue(ExportParams, "Explanation"))
-                        REF_NO = Check(SAFServFunctions.ParamsValue(ExportParams, "SourceDocNo"))
+                        DocNo = Check(SAFServFunctions.ParamsValue(ExportParams, "SourceDocNo"))
                         VDate = SAFServFunctions.ParamsValue(ExportParams, "VDate")
                         StateRefStr = SAFServFunctions.ParamsValue(ExportParams, "StateReferenceNo")
                         RefNo = SAFServFunctions.ParamsValue(ExportParams, "ReferenceNo")
@@ -905,7 +904,7 @@ NextRow3:
                         Else
                             GoTo Finished
                         End If
-                    ElseIf Trim(REF_NO) = "" Or Trim(VDate) = "" Then
+                    ElseIf Trim(DocNo) = "" Or Trim(VDate) = "" Then
                         If mCallback.MsgBox(123, UIStrings.SStr(UIStrings.safStrings.str_NotFilled), SAFMsgBoxStyle.safApplModal + SAFMsgBoxStyle.safOKCancel, "", "", 0) = SAFMsgBoxResult.safOK Then
                             IsOK = False
                         Else
@@ -918,9 +917,9 @@ NextRow3:
 
                 ' The value date is written as eight digits, year first. The loop above ensures
                 ' VDate is not blank here.
-                If Trim(VDate) <> "" Then AccRelDate = VB6Helper.VB6Helper.Vb6Format(VDate, "YYYYMMDD")
+                If Trim(VDate) <> "" Then ValueDate = VB6Helper.VB6Helper.Vb6Format(VDate, "YYYYMMDD")
                 NowDt = Check(VB6Helper.VB6Helper.Vb6Format(Now, "YYYYMMDD"))
-                MsgText = MsgText & WriteTag("dok_number", REF_NO, 0, 8, True)
+                MsgText = MsgText & WriteTag("dok_number", DocNo, 0, 8, True)
                 MsgText = MsgText & WriteTag("dokumendi_kp", NowDt, 0, 0, True)
                 ' The total is written in cents as a digit string. For example, 1234.567 rounds to
                 ' 1234.57 and gives "123457".
@@ -928,13 +927,13 @@ NextRow3:
                 ' A failing total skips the bank before its file is opened. The message is keyed
                 ' by document number, not by person.
                 If ReportD = "" Then
-                    ErrStr = ErrStr & vbCrLf & REF_NO & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
+                    ErrStr = ErrStr & vbCrLf & DocNo & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrAmountIsEmpty)
                     GoTo NextLoop
                 ElseIf Len(ReportD) > 15 Then
-                    ErrStr = ErrStr & vbCrLf & REF_NO & " - " & UIStrings.SStr(UIStrings.safStrings.msg_AmountLen)
+                    ErrStr = ErrStr & vbCrLf & DocNo & " - " & UIStrings.SStr(UIStrings.safStrings.msg_AmountLen)
                     GoTo NextLoop
                 ElseIf ReportD <= 0 Then
-                    ErrStr = ErrStr & vbCrLf & REF_NO & " - " & UIStrings.SStr(UIStrings.safStrings.msg_AmountNeg)
+                    ErrStr = ErrStr & vbCrLf & DocNo & " - " & UIStrings.SStr(UIStrings.safStrings.msg_AmountNeg)
                     GoTo NextLoop
                 End If
                 MsgText = MsgText & WriteTag("valuuta_kood", "EUR", 0, 0, True)
@@ -946,14 +945,14 @@ NextRow3:
                     MsgText = MsgText & WriteTag("viitenumber", RefNo, 0, 20, True)
                 End If
                 MsgText = MsgText & WriteTag("maksja_viitenumber", CStr(MainRS.Field("ID")), 0, 20, True)
-                MsgText = MsgText & WriteTag("vaartuspaev", AccRelDate, 0, 0, True)
+                MsgText = MsgText & WriteTag("vaartuspaev", ValueDate, 0, 0, True)
                 If StateRefStr <> "" Then
                     MsgText = MsgText & WriteTag("rk_viitenumber", StateRefStr, 0, 40, True)
                 End If
                 MsgText = MsgText & "<massmakse_read>" & vbCrLf
-                ' The header is held in RV rather than written, because the file is not open yet;
-                ' see 1003.
-                RV = MsgText
+                ' The header is held in HeaderStr rather than written, because the file is opened
+                ' only with the first valid row.
+                HeaderStr = MsgText
 
                 ' The summing pass left the recordset at EOF, so it is rewound before the rows are
                 ' written.
@@ -984,10 +983,10 @@ NextRow3:
                             GoTo NextRow1
                         End If
                         BankAccNo = Check(.Field("BANKACCNO"))
-                        Select Case CRRa
+                        Select Case BankNo
                             Case 1
                                 ' For banks 1 to 4 an empty account never reaches the
-                                ' empty-account test at 912. Mid of "" is "", which fails the
+                                ' empty-account test below. Mid of "" is "", which fails the
                                 ' bank-code test first, so the row is skipped without a log entry.
                                 ' The missing-account message is logged only in the pass for other
                                 ' banks (case 5), where "" is not one of the listed codes.
@@ -1014,7 +1013,7 @@ NextRow3:
                                     GoTo NextRow1
                                 End If
                         End Select
-                        ' Reached for banks 1 to 4 only with a non-empty account; see 889.
+                        ' Reached for banks 1 to 4 only with a non-empty account; see Case 1 above.
                         If Trim(BankAccNo) = "" Then
                             ErrStr = ErrStr & vbCrLf & RRcode & " - " & RRfirstname & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrPartnerBAccMissing)
                             GoTo NextRow1
@@ -1027,7 +1026,7 @@ NextRow3:
                                 GoTo NextRow1
                             End If
                             BankAccNo = Check(.Field("BankAccNo2"))
-                            Select Case CRRa
+                            Select Case BankNo
                                 Case 1
                                     If Mid(BankAccNo, 5, 2) <> "22" Then
                                         GoTo NextRow1
@@ -1050,7 +1049,7 @@ NextRow3:
                                     End If
                             End Select
                             ' Accounts 2 and 3 are also rejected when they hold just "0". The main
-                            ' account has no such test at 912.
+                            ' account has no such test above.
                             If Trim(BankAccNo) = "" Or Trim(BankAccNo) = "0" Then
                                 ErrStr = ErrStr & vbCrLf & RRcode & " - " & RRfirstname & " - " & UIStrings.SStr(UIStrings.safStrings.str_ErrPartnerBAccMissing)
                                 GoTo NextRow1
@@ -1062,7 +1061,7 @@ NextRow3:
                                 GoTo NextRow1
                             End If
                             BankAccNo = Check(.Field("BankAccNo3"))
-                            Select Case CRRa
+                            Select Case BankNo
                                 Case 1
                                     If Mid(BankAccNo, 5, 2) <> "22" Then
                                         GoTo NextRow1
@@ -1113,8 +1112,8 @@ NextRow3:
                     MsgText = MsgText & "</massmakse_rida>"
                     ' The file is opened only when the first valid row is ready. A bank whose rows
                     ' are all rejected leaves no file, and an existing file of that name stays
-                    ' untouched even after the overwrite question. The header kept in RV is
-                    ' written in front of that first row, and RV is then emptied.
+                    ' untouched even after the overwrite question. The header kept in HeaderStr is
+                    ' written in front of that first row, and HeaderStr is then emptied.
                     ' A file that cannot be opened or written ends the export at generr.
                     On Error GoTo generr
                     If Not fileadded Then
@@ -1123,10 +1122,10 @@ NextRow3:
                         SExpFile = New StreamWriter(files, False, System.Text.Encoding.UTF8)  'open
                         IsExpFileOpen = True
                         fileadded = True
-                        ' RV is emptied after use, so the header cannot be written a second time
+                        ' HeaderStr is emptied after use, so the header cannot be written a second time
                         ' within this bank.
-                        MsgText = RV & MsgText
-                        RV = ""
+                        MsgText = HeaderStr & MsgText
+                        HeaderStr = ""
                     End If
                     SExpFile.WriteLine(MsgText)
                     On Error Resume Next
@@ -1158,7 +1157,7 @@ NextLoop:
             ' Settings are saved only for a bank whose texts were loaded and confirmed in the
             ' dialog, so a bank skipped by NextLoop keeps its own.
             If IsOK Then
-                Select Case CRRa
+                Select Case BankNo
                     Case 1
                         SAFSettings.SettingsValue("M5ExportHExplanation", Nothing) = ExpStr
                         SAFSettings.SettingsValue("M5ExportHStateRefNo", Nothing) = StateRefStr
@@ -1176,14 +1175,14 @@ NextLoop:
                         SAFSettings.SettingsValue("M5ExportOStateRefNo", Nothing) = StateRefStr
                 End Select
             End If
-        Next CRRa
+        Next BankNo
         ' The success message appears only when no row or total has been rejected in any bank.
         If Trim(ErrStr) = "" Then
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.str_ExportOK), SAFMsgBoxStyle.safInformation + SAFMsgBoxStyle.safOKOnly, "", "", 0)
         End If
 
 ' Cancelled or failed steps jump here, and the normal end falls through to here as well. Execution
-' then continues into generr, where clearing MsgHead at 1074 keeps the error branch from logging.
+' then continues into generr, where clearing MsgHead just above keeps the error branch from logging.
 Finished:
         On Error Resume Next
         If SExpFile IsNot Nothing Then
