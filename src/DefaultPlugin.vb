@@ -53,7 +53,6 @@ Public Class DefaultPlugin
         types.Add(typeInfo)
         ' A fresh instance is needed for each entry; changing the one already added would alter
         ' that set member instead.
-        typeInfo = Nothing
         typeInfo = New PluginTypeInfoNET()
         With typeInfo
             .ClassName = "SAFM3M4M5XMLExpNET.M4Export"
@@ -67,7 +66,6 @@ Public Class DefaultPlugin
             .Description.Add(SAFLanguageEnum.safLitRussian, "E-riigikassa export välismakse (XML)")
         End With
         types.Add(typeInfo)
-        typeInfo = Nothing
         typeInfo = New PluginTypeInfoNET()
         With typeInfo
             .ClassName = "SAFM3M4M5XMLExpNET.M5Export"

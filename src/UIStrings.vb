@@ -190,7 +190,7 @@ Module UIStrings
 	''' </summary>
 	Private Sub Map_Str(ByRef sID As UIStrings.safStrings, ByRef s_Eng As String, ByRef s_Est As String, Optional ByRef s_Rus As String = "")
 		strArray(sID, SAFLanguageEnum.SAFLanguage_English) = s_Eng
-		strArray(sID, CType(SAFLanguageEnum.SAFLanguage_Estonian, Integer)) = If(Len(s_Est) > 0, s_Est, s_Eng)
+		strArray(sID, SAFLanguageEnum.SAFLanguage_Estonian) = If(Len(s_Est) > 0, s_Est, s_Eng)
 		strArray(sID, SAFLanguageEnum.SAFLanguage_Russian) = If(Len(s_Rus) > 0, s_Rus, s_Eng)
 	End Sub
 	
