@@ -35,39 +35,24 @@ Module mdlGlobals
 	Public Function WriteTag(ByVal Tag As String, ByVal Value As String, Optional ByVal LSpaces As Integer = 0, Optional ByVal ValueLength As Integer = 0, Optional ByVal FromLeft As Boolean = True) As String
 
 		On Error Resume Next
-1:
 		' An empty value writes no element at all.
 		If Value = "" Then
-2:
 			WriteTag = ""
-3:
 			Exit Function
 		End If
-4:
 		Dim lValue As String
 
-5:
 		lValue = Value
 
-6:
 		If ValueLength > 0 Then
-7:
 			If ValueLength < Len(lValue) Then
-8:
 				If FromLeft Then
-9:
 					lValue = Left(lValue, ValueLength)
-10:
 				Else
-11:
 					lValue = Right(lValue, ValueLength)
-12:
 				End If
-13:
 			End If
-14:
 		End If
-15:
 		' Value is written as given, so escape it with Check first. ("Amt", "12345", 2, 3, False)
 		' gives "  <Amt>345</Amt>".
 		WriteTag = Space(LSpaces) & "<" & Tag & ">" & lValue & "</" & Tag & ">" & vbCrLf
